@@ -14,6 +14,8 @@ Public Class UpdateTests
         Directory.CreateDirectory(sPackage)
         Directory.CreateDirectory(sToday)
         File.WriteAllText(Path.Combine(sDestination, "a.txt"), "old a")
+        ' Left in the package folder by an earlier unpack: the new entry replaces it.
+        File.WriteAllText(Path.Combine(sPackage, "a.txt"), "stale a")
         Using zip As ZipArchive = ZipFile.Open(Path.Combine(sPackage, "update.zip"), ZipArchiveMode.Create)
             For Each sName As String In {"a.txt", "b.txt", "sub/c.txt", "../evil.txt"}
                 Using w As New StreamWriter(zip.CreateEntry(sName).Open())
@@ -30,10 +32,7 @@ Public Class UpdateTests
         Dim victim As Process = Process.Start(sVictim, "300")
         Try
             Dim sArgs As String = "Source=" & sPackage & "/update.zip&DestinationFolder=" & sDestination & "/&ProcessToEnd=" & Path.GetFileName(sVictim) & "&ProcessToRestart=" & sRestart
-            Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ProphecyUpdate.exe") & """ """ & sArgs & """")
-            info.UseShellExecute = False
-            info.EnvironmentVariables("MONO_IOMAP") = "all"
-            Using update As Process = Process.Start(info)
+            Using update As Process = StartUpdate(sArgs)
                 Assert.True(update.WaitForExit(90000), "ProphecyUpdate did not close itself")
             End Using
 
@@ -53,6 +52,30 @@ Public Class UpdateTests
             Directory.Delete(sRoot, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub UpdateStopsOnCorruptPackage()
+        Dim sRoot As String = Path.Combine(Path.GetTempPath(), "pu_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sRoot)
+        File.WriteAllText(Path.Combine(sRoot, "update.zip"), "not a zip")
+        Using update As Process = StartUpdate("Source=" & sRoot & "/update.zip&DestinationFolder=" & sRoot & "/dest/&ProcessToEnd=&ProcessToRestart=")
+            Try
+                ' The error is shown and the window stays open: nothing is backed up or copied.
+                Assert.False(update.WaitForExit(8000))
+                Assert.False(Directory.Exists(Path.Combine(sRoot, "dest")))
+            Finally
+                If Not update.HasExited Then update.Kill()
+                Directory.Delete(sRoot, True)
+            End Try
+        End Using
+    End Sub
+
+    Private Function StartUpdate(sArgs As String) As Process
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ProphecyUpdate.exe") & """ """ & sArgs & """")
+        info.UseShellExecute = False
+        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Return Process.Start(info)
+    End Function
 
     <Fact>
     Public Sub GetValueMatchesKeysWithoutCase()

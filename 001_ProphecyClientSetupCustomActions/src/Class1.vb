@@ -39,6 +39,7 @@ Imports System.Security.Principal
             myStar.Installing()
             ' The owner is the installer window, so the settings dialog stays in front of it.
             myStar.ShowDialog(New WindowHandleWrapper(Context.Parameters("ProductName")))
+            myStar.Dispose()
             Dim bFileExists As Boolean
             Dim FileSystemSecurity As FileSystemAccessRule
             Dim ds As DirectorySecurity

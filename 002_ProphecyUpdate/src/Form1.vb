@@ -41,8 +41,14 @@ Public Class Form1
             Try
                 Dim currentProcesses() As Process = Process.GetProcesses()
                 For Each pCurrentProcess As Process In currentProcesses
-                    ' ProcessName has no ".exe", so ProcessToEnd must be given without it.
-                    If pCurrentProcess.ProcessName = sProcessToEnd Then pCurrentProcess.Kill()
+                    Try
+                        ' ProcessName has no ".exe", so ProcessToEnd must be given without it.
+                        If pCurrentProcess.ProcessName = sProcessToEnd Then
+                            pCurrentProcess.Kill()
+                            pCurrentProcess.WaitForExit()
+                        End If
+                    Catch ex As Exception
+                    End Try
                 Next
             Catch ex As Exception
 
@@ -64,7 +70,7 @@ Public Class Form1
             SetText(txtResults, "Update Complete.")
             ' This keeps the log on screen for 10 seconds before closing.
             Thread.Sleep(10000)
-            Me.Close()
+            Me.Invoke(New MethodInvoker(AddressOf Me.Close))
         Catch ex As Exception
             MsgBox(ex.ToString)
         End Try
@@ -134,10 +140,11 @@ Public Class Form1
                     If Not sEntryPath.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then
                         Continue For
                     End If
-                    entry.Extract(unZipTo)
+                    entry.Extract(unZipTo, ExtractExistingFileAction.OverwriteSilently)
                 Next
             End Using
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     Private Sub PostDownload()
