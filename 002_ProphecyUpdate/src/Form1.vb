@@ -22,7 +22,7 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub _Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
+    Private Sub Form1_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
         If (UnpackCommandline() = False) Then
             MsgBox("Missing Command Line Parameters.  Aborting...")
             Exit Sub
