@@ -10,11 +10,11 @@ Public Class Form1
     Private sDestinationFolder As String = ""
     Private sProcessToRestart As String = ""
 
-    Public Sub SetText(ByVal txtBox As TextBox, ByVal [sValue] As String)
+    Public Sub SetText(ByVal txtBox As TextBox, ByVal sValue As String)
         ' The worker thread calls this, so the append is passed to the UI thread.
         If txtBox.InvokeRequired Then
             Dim d As New SetTextCallback(AddressOf SetText)
-            txtBox.Invoke(d, New Object() {txtBox, [sValue]})
+            txtBox.Invoke(d, New Object() {txtBox, sValue})
         Else
             txtBox.AppendText(sValue & vbCrLf)
             txtBox.Refresh()
