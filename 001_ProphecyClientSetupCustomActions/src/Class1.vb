@@ -72,9 +72,9 @@ Public Class WindowHandleWrapper
         ' throws.
         GetWindowHandle = Nothing
         Try
-            Dim lProcessesPid As System.Diagnostics.Process()
-            lProcessesPid = System.Diagnostics.Process.GetProcesses()
-            For Each Proc As System.Diagnostics.Process In lProcessesPid
+            Dim lProcesses As System.Diagnostics.Process()
+            lProcesses = System.Diagnostics.Process.GetProcesses()
+            For Each Proc As System.Diagnostics.Process In lProcesses
                 ' Only msiexec processes whose main window title equals the title, ignoring case,
                 ' count; the loop does not stop, so the last match wins.
                 If Proc.ProcessName.Equals("msiexec", StringComparison.OrdinalIgnoreCase) AndAlso Proc.MainWindowTitle.Equals(sWindowTitle, StringComparison.OrdinalIgnoreCase) Then
